@@ -1,0 +1,44 @@
+Public Module IniFile
+  ''' <summary>
+  ''' Call this before any Main function, because until then the path is Nothing. Give a full path,
+  ''' since a bare file name is looked up in the Windows directory.
+  ''' </summary>
+  Friend Sub SetIniFile(sPath)
+    m_sPath = sPath
+  End Sub
+  Private m_sPath As String
+  Public ReadOnly Property sPath As String
+    Get
+      Return m_sPath
+    End Get
+  End Property
+
+  ''' <summary>
+  ''' nDefault is returned when the key is missing.
+  ''' </summary>
+  Public Function GetMainPrivateProfileInt(ByVal IpAppName As String, ByVal IpKeyName As String, ByVal nDefault As Integer) As Integer
+    Return GenInterface.GetPrivateProfileInt(IpAppName, IpKeyName, nDefault, m_sPath)
+  End Function
+  Public Function GetMainPrivateProfileDouble(ByVal IpAppName As String, ByVal IpKeyName As String, ByVal dDefault As Double) As Double
+    Return GenInterface.GetPrivateProfileDouble(IpAppName, IpKeyName, dDefault, m_sPath)
+  End Function
+  Public Function GetMainPrivateProfileString(ByVal IpAppName As String, ByVal IpKeyName As String, ByVal IpDefault As String, ByRef IpString As String) As Integer
+    Return GenInterface.GetPrivateProfileString(IpAppName, IpKeyName, IpDefault, IpString, m_sPath)
+  End Function
+  Public Function GetMainPrivateProfileWinPos(ByVal IpAppName As String, ByVal IpKeyName As String, ByRef nFlag As Integer, ByRef nLeft As Integer, ByRef nTop As Integer, ByRef nWidth As Integer, ByRef nHeight As Integer) As Boolean
+    Return GenInterface.GetPrivateProfileWinPos(IpAppName, IpKeyName, nFlag, nLeft, nTop, nWidth, nHeight, m_sPath)
+  End Function
+  ''' <summary>
+  ''' IpString is only read. Passing Nothing removes the key from the section.
+  ''' </summary>
+  Public Function WriteMainPrivateProfileString(ByVal IpAppName As String, ByVal IpKeyName As String, ByRef IpString As String) As Boolean
+    Return GenInterface.WritePrivateProfileString(IpAppName, IpKeyName, IpString, m_sPath)
+  End Function
+  ''' <summary>
+  ''' The ByRef values are only read, never changed.
+  ''' </summary>
+  Public Function WriteMainPrivateProfileWinPos(ByVal IpAppName As String, ByVal IpKeyName As String, ByRef nFlag As Integer, ByRef nLeft As Integer, ByRef nTop As Integer, ByRef nWidth As Integer, ByRef nHeight As Integer) As Boolean
+    Return GenInterface.WritePrivateProfileWinPos(IpAppName, IpKeyName, nFlag, nLeft, nTop, nWidth, nHeight, m_sPath)
+  End Function
+
+End Module
