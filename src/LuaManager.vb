@@ -56,16 +56,14 @@ Public Module LuaManager
         Dim Status As LuaStatus = m_state.LoadFile(sPath)
         Dim sErr As String = String.Empty
         If Status <> LuaStatus.OK Then
-            ' Index 1 is the bottom of the stack, so this reads the error only if the stack was
-            ' empty before the load.
-            sErr = m_state.ToString(1)
+            sErr = m_state.ToString(-1)
             Lua_General.OblanorOutLog("Fail loading file: " & sPath & "ERROR:" & sErr)
         End If
         ' No arguments, all results (-1) and no message handler. Returned values stay on the
         ' stack.
         Status = m_state.PCall(0, -1, 0)
         If Status <> LuaStatus.OK Then
-            sErr = m_state.ToString(1)
+            sErr = m_state.ToString(-1)
             m_state.Pop(1)
             Lua_General.OblanorOutLog("Fail calling file: " & sPath & " ERROR: " & If(String.IsNullOrWhiteSpace(sErr), "Unknown", sErr))
         End If

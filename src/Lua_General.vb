@@ -209,14 +209,14 @@ Public Module Lua_General
     End Function
 
     ''' <summary>
-    ''' Arguments are section, key, default and ini file path. The default is held in an Integer
-    ''' while the value pushed back is a Double.
+    ''' Arguments are section, key, default and ini file path. The default and the value pushed back
+    ''' are Doubles.
     ''' </summary>
     Private Function Lua_EntGetNumberFromIni(ByVal p As IntPtr) As Integer
         Dim state As KeraLua.Lua = KeraLua.Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim ndDefaultValue As Integer = 0
+        Dim ndDefaultValue As Double = 0
         Dim sIniFile As String = ""
 
         Call LuaCheckParam(state, 1, sSection)
@@ -256,13 +256,13 @@ Public Module Lua_General
 
     ''' <summary>
     ''' Arguments are section, key, value and ini file path; pushes the Boolean from
-    ''' WritePrivateProfileString. The value argument is read into an Integer.
+    ''' WritePrivateProfileString.
     ''' </summary>
     Private Function Lua_EntWriteStringToIni(ByVal p As IntPtr) As Integer
         Dim state As KeraLua.Lua = KeraLua.Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim sValue As Integer = 0
+        Dim sValue As String = ""
         Dim sIniFile As String = ""
 
         Call LuaCheckParam(state, 1, sSection)
@@ -284,7 +284,7 @@ Public Module Lua_General
         Dim state As KeraLua.Lua = KeraLua.Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim ndDefaultValue As Integer = 0
+        Dim ndDefaultValue As Double = 0
 
         Call LuaCheckParam(state, 1, sSection)
         Call LuaCheckParam(state, 2, sKey)
@@ -319,14 +319,13 @@ Public Module Lua_General
     End Function
 
     ''' <summary>
-    ''' Same as Lua_EntWriteStringToIni but on the main settings file; the value is again read into
-    ''' an Integer.
+    ''' Same as Lua_EntWriteStringToIni but on the main settings file, so no path argument is taken.
     ''' </summary>
     Private Function Lua_EntWriteMainStringToIni(ByVal p As IntPtr) As Integer
         Dim state As KeraLua.Lua = KeraLua.Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim sValue As Integer = 0
+        Dim sValue As String = ""
 
         Call LuaCheckParam(state, 1, sSection)
         Call LuaCheckParam(state, 2, sKey)

@@ -25,7 +25,7 @@ Public Class MEFImporter(Of T)
 
     Public Sub New(ByVal path As String)
         Me.New()
-        directoryCatalog = New DirectoryCatalog(path)
+        directoryCatalog = New DirectoryCatalog(IO.Path.GetDirectoryName(path), IO.Path.GetFileName(path))
     End Sub
 
     Protected Sub DoImport(ByVal path As String)
@@ -51,6 +51,17 @@ Public Class MEFImporter(Of T)
             End If
         Next
         Return ptList
+    End Function
+
+End Class
+
+''' <summary>
+''' Loads the exports of type T with the given Name metadata from a plugin file.
+''' </summary>
+Public Class MEFLoader
+
+    Public Function LoadByTag(Of T)(ByVal sPath As String, ByVal sTag As String) As Generic.ICollection(Of T)
+        Return New MEFImporter(Of T)(sPath).LoadByMEF(sPath, sTag)
     End Function
 
 End Class

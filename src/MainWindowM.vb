@@ -155,26 +155,6 @@ Public Class MainWindowM
         Dim sMsg As String = "User " & System.Environment.MachineName & "\" & System.Environment.UserName & " (" & nInstance.ToString() & ")" & vbLf & My.Application.Info.Title.ToString() + " ver. " + My.Application.Info.Version.Major.ToString() + "."c + My.Application.Info.Version.Minor.ToString() + ChrW(96 + My.Application.Info.Version.Build).ToString() + My.Application.Info.Version.Revision.ToString()
         Lua_General.OblanorOutLog(sMsg)
 
-        Dim sLic As String = ""
-
-        IniFile.GetMainPrivateProfileString("General", "Licence", "Effector.lic", sLic)
-        Dim sLicFile As String = sConfigDir + "\" + sLic
-        Dim szKey As String = ""
-        GenInterface.GetPrivateProfileString("Licence", "Key", "", szKey, sLicFile)
-
-        OblanorInterface.OblanorSetKey(szKey)
-        ' And, not AndAlso, so the options are read even when the level call fails.
-        Dim bRet As Boolean = OblanorInterface.OblanorGetKeyLevel(7375, 2706, 1, m_nKeyLevel) And
-                              OblanorInterface.OblanorGetKeyOptions(7375, 2706, 1, m_nKeyOpt1, m_nKeyOpt2)
-
-        ' Without a valid key the process stops with End, before messages or Lua are loaded.
-        If Not bRet Then
-            Lua_General.OblanorOutLog("Key or Licence Problem (" + (-nKeyLevel).ToString() + ")")
-            MessageBox.Show(String.Format(OblanorInterface.OblanorMsg(201), (-nKeyLevel).ToString()), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
-            Lua_General.OblanorOutLog("Exit")
-            End
-        End If
-
         Dim sLang As String = String.Empty
         IniFile.GetMainPrivateProfileString("General","Messages","",sLang)
         ' Used when no entry under Languages matches the General Messages name.
@@ -197,6 +177,26 @@ Public Class MainWindowM
         ' A message file that fails to load is only logged, and startup goes on.
         If Not bOk Then
             Lua_General.OblanorOutLog("Error in OblanorLoadMessages")
+        End If
+
+        Dim sLic As String = ""
+
+        IniFile.GetMainPrivateProfileString("General", "Licence", "Effector.lic", sLic)
+        Dim sLicFile As String = sConfigDir + "\" + sLic
+        Dim szKey As String = ""
+        GenInterface.GetPrivateProfileString("Licence", "Key", "", szKey, sLicFile)
+
+        OblanorInterface.OblanorSetKey(szKey)
+        ' And, not AndAlso, so the options are read even when the level call fails.
+        Dim bRet As Boolean = OblanorInterface.OblanorGetKeyLevel(7375, 2706, 1, m_nKeyLevel) And
+                              OblanorInterface.OblanorGetKeyOptions(7375, 2706, 1, m_nKeyOpt1, m_nKeyOpt2)
+
+        ' Without a valid key the process stops with End, before Lua is loaded.
+        If Not bRet Then
+            Lua_General.OblanorOutLog("Key or Licence Problem (" + (-nKeyLevel).ToString() + ")")
+            MessageBox.Show(String.Format(OblanorInterface.OblanorMsg(201), (-nKeyLevel).ToString()), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            Lua_General.OblanorOutLog("Exit")
+            End
         End If
 
         LuaManager.Init()

@@ -88,8 +88,8 @@ Public Class MainWindowVM
         ' 500 to 1000 ms after the window appears.
         m_SplashScreen_Timer.Interval = New TimeSpan(0, 0, 0, 0, 500)
         AddHandler m_SplashScreen_Timer.Tick, AddressOf SplashScreenTimer_Tick
-        ' The timer runs only when a splash exists. Without one, Window_Opacity stays at 0.2.
-        If IsNothing(refSplashScreen) = False Then m_SplashScreen_Timer.Start()
+        ' The timer runs only when a splash exists. Without one, the window is opaque at once.
+        If IsNothing(refSplashScreen) = False Then m_SplashScreen_Timer.Start() Else m_Window_Opacity = 1
 
 
         m_MainWindowM = New MainWindowM()

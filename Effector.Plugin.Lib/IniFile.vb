@@ -40,5 +40,19 @@ Public Module IniFile
   Public Function WriteMainPrivateProfileWinPos(ByVal IpAppName As String, ByVal IpKeyName As String, ByRef nFlag As Integer, ByRef nLeft As Integer, ByRef nTop As Integer, ByRef nWidth As Integer, ByRef nHeight As Integer) As Boolean
     Return GenInterface.WritePrivateProfileWinPos(IpAppName, IpKeyName, nFlag, nLeft, nTop, nWidth, nHeight, m_sPath)
   End Function
+  ''' <summary>
+  ''' Key nIndex ("1", "2", ...) of the section holds "Name,File". Nothing when the key is missing.
+  ''' </summary>
+  Public Function GetMainPrivateProfileLanguage(ByVal IpAppName As String, ByVal nIndex As Integer) As Language
+    Dim sValue As String = ""
+    If GetMainPrivateProfileString(IpAppName, nIndex.ToString(), "", sValue) = 0 Then Return Nothing
+    Dim sa = sValue.Split(","c)
+    Return New Language With {.Name = sa(0).Trim(), .FilePath = If(sa.Length > 1, sa(1).Trim(), "")}
+  End Function
 
 End Module
+
+Public Class Language
+  Public Property Name As String
+  Public Property FilePath As String
+End Class
