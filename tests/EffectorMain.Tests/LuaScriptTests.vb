@@ -78,9 +78,11 @@ end
     Public Sub MissingScriptAndMissingFunctionAreLoggedAndFail()
         Dim Root As New TestRoot("")
         Assert.True(LuaManager.Init())
+        ' A script's results stay on the stack, so the load error is not at its bottom.
+        Assert.True(LuaManager.ExecFile(Root.WriteFile("Result.lua", "return 'result'")))
 
         Assert.False(LuaManager.ExecFile(Root.sRoot & "\Script\NoSuch.lua"))
-        Assert.Contains("Fail loading file: " & Root.sRoot & "\Script\NoSuch.lua", Root.sLog())
+        Assert.Contains("Fail loading file: " & Root.sRoot & "\Script\NoSuch.luaERROR:cannot open", Root.sLog())
 
         Assert.False(LuaManager.ExecLuaFunction("NoSuchFunction", 0, {1}))
         Assert.Contains("Fail calling function: NoSuchFunction", Root.sLog())
