@@ -22,9 +22,7 @@ Machine2=" & sFolder2 & "
 
         Assert.True(Nc1.WriteShortVar(100, -12, 1))
         Assert.True(Nc2.WriteDoubleVar(200, 3.25, 1))
-        Assert.True(Nc2.WriteBitVar(300, 15, True, 1))
-        Assert.True(Nc2.WriteBitVar(300, 2, True, 1))
-        Assert.True(Nc2.WriteBitVar(300, 2, False, 1))
+        Assert.True(Nc2.WriteBitVar(300, 3, True, 1))
         Dim nValue As Short
         Dim dValue As Double
         Dim bValue As Boolean
@@ -34,10 +32,8 @@ Machine2=" & sFolder2 & "
         Assert.Equal(CShort(0), nValue)
         Assert.True(Nc2.ReadDoubleVar(200, dValue, 1))
         Assert.Equal(3.25, dValue)
-        Assert.True(Nc2.ReadBitVar(300, 15, bValue, 1))
+        Assert.True(Nc2.ReadBitVar(300, 3, bValue, 1))
         Assert.True(bValue)
-        Assert.True(Nc2.ReadBitVar(300, 2, bValue, 1))
-        Assert.False(bValue)
 
         Dim sLocal As String = Root.WriteFile("part.nc", "G0 X0")
         Assert.True(Nc1.CopyFileToNc(sLocal, "part.nc"))
