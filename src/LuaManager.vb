@@ -57,7 +57,9 @@ Public Module LuaManager
         Dim sErr As String = String.Empty
         If Status <> LuaStatus.OK Then
             sErr = m_state.ToString(-1)
+            m_state.Pop(1)
             Lua_General.OblanorOutLog("Fail loading file: " & sPath & "ERROR:" & sErr)
+            Return False
         End If
         ' No arguments, all results (-1) and no message handler. Returned values stay on the
         ' stack.
@@ -79,7 +81,10 @@ Public Module LuaManager
             sTable = Ele(0)
             sFunc = Ele(1)
             m_state.GetGlobal(sTable)
-            If Not m_state.IsTable(-1) Then Return False
+            If Not m_state.IsTable(-1) Then
+                m_state.Pop(1)
+                Return False
+            End If
             m_state.GetField(-1, sFunc)
             ' Overwrites the table slot with the function and drops the copy, leaving only the
             ' function to call.
