@@ -34,6 +34,7 @@ Module ExecProcessManager
                 nCont += 1
             Loop
         End If
+        bckProc.Dispose()
     End Function
 
     ''' <summary>
@@ -45,6 +46,7 @@ Module ExecProcessManager
             If Not m_ExecProcess.HasExited Then
                 m_ExecProcess.Kill()
             End If
+            m_ExecProcess.Dispose()
         End If
         ExecProcessAsync = True
         m_ExecProcess = New Process

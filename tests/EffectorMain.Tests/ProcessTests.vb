@@ -26,12 +26,13 @@ Public Class ProcessTests
         Assert.False(ExecProcessManager.CheckExecProcessAsync(bHasExited, nExitCode))
 
         Assert.True(ExecProcessManager.ExecProcessAsync(sTool, "slow", ""))
-        Dim First As Process = CType(ExecProcessField.GetValue(Nothing), Process)
+        Dim nFirstId As Integer = CType(ExecProcessField.GetValue(Nothing), Process).Id
         Assert.True(ExecProcessManager.CheckExecProcessAsync(bHasExited, nExitCode))
         Assert.False(bHasExited)
 
         Assert.True(ExecProcessManager.ExecProcessAsync(sTool, "main", "second"))
-        Assert.True(First.WaitForExit(5000))
+        ' The first run is killed and released, so it can only be looked for by its id.
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Not Process.GetProcesses().Any(Function(Proc) Proc.Id = nFirstId), 5000))
         Assert.Equal(3, TestRoot.WaitForExitCode(AddressOf ExecProcessManager.CheckExecProcessAsync))
         Assert.Equal({"1", "main", "second"}, File.ReadAllLines(sTool & ".args"))
     End Sub
