@@ -10,9 +10,9 @@ Public Module WinPosition
     WinPos.ToWindow(Window)
     Return True
   End Function
-  Public Function WinPosFromIniToWindow(ByVal sSection As String, ByVal sKey As String, ByVal Window As Windows.Window, IpFileName As String) As Boolean
+  Public Function WinPosFromIniToWindow(ByVal sSection As String, ByVal sKey As String, ByVal Window As Windows.Window, lpFileName As String) As Boolean
     Dim WinPos As New WinPos
-    If Not WinPos.FromIni(sSection, sKey, IpFileName) Then Return False
+    If Not WinPos.FromIni(sSection, sKey, lpFileName) Then Return False
     WinPos.ToWindow(Window)
     Return True
   End Function
@@ -21,10 +21,10 @@ Public Module WinPosition
     WinPos.FromWindow(Window)
     Return WinPos.ToIni(sSection, sKey)
   End Function
-  Public Function WinPosFromWindowToIni(ByVal Window As Windows.Window, ByVal sSection As String, ByVal sKey As String, IpFileName As String) As Boolean
+  Public Function WinPosFromWindowToIni(ByVal Window As Windows.Window, ByVal sSection As String, ByVal sKey As String, lpFileName As String) As Boolean
     Dim WinPos As New WinPos
     WinPos.FromWindow(Window)
-    Return WinPos.ToIni(sSection, sKey, IpFileName)
+    Return WinPos.ToIni(sSection, sKey, lpFileName)
   End Function
   Public Class WinPos
     Public nFlag, nLeft, nTop, nWidth, nHeight As Integer
@@ -62,14 +62,14 @@ Public Module WinPosition
     Public Function FromIni(ByVal sSection As String, ByVal sKey As String) As Boolean
       Return GetMainPrivateProfileWinPos(sSection, sKey, nFlag, nLeft, nTop, nWidth, nHeight)
     End Function
-    Public Function FromIni(ByVal sSection As String, ByVal sKey As String, IpFileName As String) As Boolean
-      Return GenInterface.GetPrivateProfileWinPos(sSection, sKey, nFlag, nLeft, nTop, nWidth, nHeight, IpFileName)
+    Public Function FromIni(ByVal sSection As String, ByVal sKey As String, lpFileName As String) As Boolean
+      Return GenInterface.GetPrivateProfileWinPos(sSection, sKey, nFlag, nLeft, nTop, nWidth, nHeight, lpFileName)
     End Function
     Public Function ToIni(ByVal sSection As String, ByVal sKey As String) As Boolean
       Return WriteMainPrivateProfileWinPos(sSection, sKey, nFlag, nLeft, nTop, nWidth, nHeight)
     End Function
-    Public Function ToIni(ByVal sSection As String, ByVal sKey As String, IpFileName As String) As Boolean
-      Return GenInterface.WritePrivateProfileWinPos(sSection, sKey, nFlag, nLeft, nTop, nWidth, nHeight, IpFileName)
+    Public Function ToIni(ByVal sSection As String, ByVal sKey As String, lpFileName As String) As Boolean
+      Return GenInterface.WritePrivateProfileWinPos(sSection, sKey, nFlag, nLeft, nTop, nWidth, nHeight, lpFileName)
     End Function
   End Class
 
