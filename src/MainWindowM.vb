@@ -245,7 +245,7 @@ Public Class MainWindowM
                     For Each p As Process In procs
                         If p.Id = Process.GetCurrentProcess.Id Then Continue For
                         bMainRunning = True
-                        GenInterface.ShowWindow(p.MainWindowHandle, 9)
+                        GenInterface.ShowWindow(p.MainWindowHandle, SW.RESTORE)
                         Exit For
                     Next
                 End If
@@ -267,7 +267,7 @@ Public Class MainWindowM
     End Function
 
     Friend Function GetMaxInstances() As Integer
-        Return 1
+        Return MAX_INST
     End Function
 
     Friend Sub Close()
