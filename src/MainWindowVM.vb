@@ -193,10 +193,6 @@ Public Class MainWindowVM
     Friend Function GetDictionary(Of T)(sPluginFileName As String) As ResourceDictionary
 
         Dim refPluginType As Object = m_Loader.LoadByTag(Of T)(GetPathByName(sPluginFileName), "Dictionary").FirstOrDefault()
-        Dim ctl As ResourceDictionary = Nothing
-
-
-        ctl = TryCast(refPluginType, ResourceDictionary)
 
         ' CType throws InvalidCastException when the export is not a ResourceDictionary.
         Return CType(refPluginType, ResourceDictionary)
