@@ -238,17 +238,17 @@ Public Module Lua_General
         Dim state As KeraLua.Lua = KeraLua.Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim ndDefaultValue As String = 0
+        Dim sDefaultValue As String = 0
         Dim sIniFile As String = ""
 
         Call LuaCheckParam(state, 1, sSection)
         Call LuaCheckParam(state, 2, sKey)
-        Call LuaCheckParam(state, 3, ndDefaultValue)
+        Call LuaCheckParam(state, 3, sDefaultValue)
         Call LuaCheckParam(state, 4, sIniFile)
         Call LuaClearStack(state)
 
         Dim sValue As String = ""
-        GenInterface.GetPrivateProfileString(sSection, sKey, ndDefaultValue, sValue, sIniFile)
+        GenInterface.GetPrivateProfileString(sSection, sKey, sDefaultValue, sValue, sIniFile)
         Call LuaSetParam(state, sValue)
 
         Return 1
@@ -304,15 +304,15 @@ Public Module Lua_General
         Dim state As KeraLua.Lua = KeraLua.Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim ndDefaultValue As String = 0
+        Dim sDefaultValue As String = 0
 
         Call LuaCheckParam(state, 1, sSection)
         Call LuaCheckParam(state, 2, sKey)
-        Call LuaCheckParam(state, 3, ndDefaultValue)
+        Call LuaCheckParam(state, 3, sDefaultValue)
         Call LuaClearStack(state)
 
         Dim sValue As String = ""
-        IniFile.GetMainPrivateProfileString(sSection, sKey, ndDefaultValue, sValue)
+        IniFile.GetMainPrivateProfileString(sSection, sKey, sDefaultValue, sValue)
         Call LuaSetParam(state, sValue)
 
         Return 1
@@ -486,11 +486,11 @@ Public Module Lua_General
         'Ottengo Classe
         Dim oNc As NC_generic = refMainWindowVM.MachineManager.MachineList(ndMachineNum - 1)
         'Operazioni
-        Dim sValue As Short = 0
+        Dim nValue As Short = 0
         ' On success pushes the value as an integer. On failure logs the NC error and returns no
         ' result, so the script gets nil.
-        If oNc.ReadShortVar(ndVarNum, sValue, 1) Then
-            state.PushInteger(sValue)
+        If oNc.ReadShortVar(ndVarNum, nValue, 1) Then
+            state.PushInteger(nValue)
             Return 1
         Else
             Call OblanorOutLog("Error reading variable " & ndVarNum & " on machine " & ndMachineNum & ": " & oNc.ErrMsg)
